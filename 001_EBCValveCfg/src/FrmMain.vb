@@ -3,13 +3,13 @@ Imports EBCLib.Communication.EBCProtocol
 Partial Public Class FrmMain
     Inherits System.Windows.Forms.Form
 
-    Public FileMan As ClsFileMng
+    Public FileMan As New ClsFileMng
     Public Logs_ParametersChanges As Cls_Recorder
     Private _TcpStartReq As Boolean
 
     Private WithEvents SrvService As clsTCPservice
 
-    Public frmServer As FrmServerCon
+    Public frmServer As New FrmServerCon
     Public frmBoot As FrmBootUpdate
     Public ConnectAndDownloadAtStartup As Boolean
     Public ConnectAndDownloadAtStartupFile As String
@@ -18,7 +18,7 @@ Partial Public Class FrmMain
 
     Public FormMainText As String
 
-    Friend RecParAR As ClsStoreSet
+    Friend RecParAR As New ClsStoreSet
     Private MonAR As ClsHwCom.MonitorSubscription()
 
     'simplified print flag
@@ -305,7 +305,7 @@ Partial Public Class FrmMain
     End Sub
 
     Private Sub FrmMain_Load(ByVal sender As System.Object, _
-                           ByVal e As System.EventArgs)
+                           ByVal e As System.EventArgs) Handles MyBase.Load
 
 
         System.Threading.Thread.CurrentThread.CurrentCulture = Globalization.CultureInfo.InvariantCulture
@@ -445,7 +445,7 @@ Partial Public Class FrmMain
     End Sub
 
     Private Sub Timer_OnTime_Start_Tick(ByVal sender As System.Object, _
-                                        ByVal e As System.EventArgs)
+                                        ByVal e As System.EventArgs) Handles Timer_OnTime_Start.Tick
         If Me._TcpStartReq Then
             'start server
             Me.SrvService = New clsTCPservice(Me.Arg_IPaddr)
@@ -457,7 +457,7 @@ Partial Public Class FrmMain
     End Sub
 
 
-    Private Sub FrmMain_FormClosing(sender As Object, e As FormClosingEventArgs)
+    Private Sub FrmMain_FormClosing(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
         'close connection
         Try
             If Not Me.SrvService Is Nothing Then Me.SrvService.OnStop()
@@ -466,6 +466,29 @@ Partial Public Class FrmMain
         End Try
         'closes only if mandatory
         System.Diagnostics.Process.GetCurrentProcess.Kill()
+    End Sub
+
+    Private Sub Btn_Cmd_DownLoadPar_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Btn_Cmd_DownLoadPar.Click
+        'send every parameter, then update them all
+        Dim res As Boolean = True
+        Dim cnt As Integer = 0
+        While res = True And cnt < RecParAR.Param.ParmList.Length
+            res = res And Me.CrlComm.vCom.Cmd_SetPar(RecParAR.Param.ParmList(cnt))
+            cnt = cnt + 1
+        End While
+        If res = False Then
+            MsgBox(String.Format("Unable to send all parameters, {0}/{1} sent", cnt, RecParAR.Param.ParmList.Length))
+            Return
+        End If
+        If Me.CrlComm.vCom.Cmd_UpdateParAll() = False Then MsgBox("Cmd_UpdateParAll failed")
+    End Sub
+
+    Private Sub PrintParameters_PrintPage(ByVal sender As Object, ByVal e As System.Drawing.Printing.PrintPageEventArgs) Handles PrintParameters.PrintPage
+        Dim y As Single = e.MarginBounds.Top
+        For Each line As String In PdfPrint.PrintLines(FormMainText, Me.RecParAR, simplified)
+            e.Graphics.DrawString(line, Me.Font, Brushes.Black, e.MarginBounds.Left, y)
+            y += Me.Font.GetHeight(e.Graphics)
+        Next
     End Sub
 
     'ends Form segment

@@ -1,0 +1,4 @@
+'diagnostic bar: a plain control that FrmMain only places
+Public Class CrlDiagnostic
+    Inherits UserControl
+End Class
