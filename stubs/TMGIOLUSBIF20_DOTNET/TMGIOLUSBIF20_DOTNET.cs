@@ -41,7 +41,7 @@ namespace TMGIOLUSBIF20_DOTNET
         {
             public string RevisionFirmware { get; } = "simulated";
             public string RevisionIOLStack { get; } = "simulated";
-            public clsPort[] Port { get; } = { new clsPort(true), new clsPort(false) };
+            public clsPort[] Port { get; } = { new clsPort() };
 
             public eError IOL_Create() { return MasterPlugged ? eError.OK : eError.NoMaster; }
             public eError IOL_Destroy() { return eError.OK; }
@@ -64,18 +64,13 @@ namespace TMGIOLUSBIF20_DOTNET
 
         public class clsPort
         {
-            internal readonly bool HasDevice;
             public clsConfiguration Configuration { get; } = new clsConfiguration();
             public clsMode Mode { get; }
             public clsDeviceStateInfo DeviceState { get; } = new clsDeviceStateInfo();
             public clsProcessData Inputs { get; } = new clsProcessData();
             public clsProcessData Outputs { get; } = new clsProcessData { Length = 4 };
 
-            internal clsPort(bool hasDevice)
-            {
-                HasDevice = hasDevice;
-                Mode = new clsMode(this);
-            }
+            internal clsPort() { Mode = new clsMode(this); }
 
             // The simulated device answers with the first bytes it last received.
             public eError IOL_ReadInputs()
@@ -116,7 +111,7 @@ namespace TMGIOLUSBIF20_DOTNET
 
             public eError IOL_GetMode(bool quick)
             {
-                Owner.DeviceState.Detected = Owner.HasDevice && Owner.Configuration.Active && DevicePlugged;
+                Owner.DeviceState.Detected = Owner.Configuration.Active && DevicePlugged;
                 return MasterPlugged ? eError.OK : eError.NoMaster;
             }
         }
