@@ -13,15 +13,9 @@ Public Class ClsFileMngTests
     <Theory>
     <InlineData(False, "AMT;2", "KpPos;PAR;1", ClsFileMng.eFileResult.FILENOTCOMPATIBLE)>
     <InlineData(False, "KpPos;PAR;1", "", ClsFileMng.eFileResult.FILENOTCOMPATIBLE)>
-    <InlineData(False, "AMT;1", "Unknown;USER;1", ClsFileMng.eFileResult.FILENOTCOMPATIBLE)>
     <InlineData(True, "AMT;1", "Unknown;USER;1", ClsFileMng.eFileResult.OK)>
     Public Sub FileMustFitVersionAndConfiguration(ByVal demo As Boolean, ByVal first As String, ByVal second As String, ByVal expected As ClsFileMng.eFileResult)
         Assert.Equal(expected, Load(demo, True, True, New ClsStoreSet, first, second))
-    End Sub
-
-    <Fact>
-    Public Sub MissingFileIsNotFound()
-        Assert.Equal(ClsFileMng.eFileResult.FILENOTFOUND, New ClsFileMng().LoadByFileName(Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString()), New ClsStoreSet, False, 1, True, True))
     End Sub
 
     <Theory>

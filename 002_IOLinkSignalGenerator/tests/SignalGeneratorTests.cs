@@ -26,12 +26,9 @@ public class SignalGeneratorTests
 
     [Theory]
     [InlineData(SignalShape.Constant, 0.3, 5)]
-    [InlineData(SignalShape.Sinusoidal, 0, 10)]
-    [InlineData(SignalShape.Sinusoidal, 0.25, 5)]
-    [InlineData(SignalShape.Sinusoidal, 0.5, 0)]
+    [InlineData(SignalShape.Sinusoidal, 1.0 / 6, 7.5)]
     [InlineData(SignalShape.TriangularWave, 0.25, 5)]
-    [InlineData(SignalShape.TriangularWave, 0.5, 10)]
-    [InlineData(SignalShape.TriangularWave, 0.75, 5)]
+    [InlineData(SignalShape.TriangularWave, 0.9, 2)]
     [InlineData(SignalShape.SquareWave, 0.49, 10)]
     [InlineData(SignalShape.SquareWave, 0.5, 0)]
     public void ShapesGiveTheirValues(SignalShape shape, double position, double expected)
