@@ -18,7 +18,7 @@ Public Class CrlParam
         ParList.AddRange(list)
         Grid.DataSource = Nothing
         Grid.DataSource = ParList.ToArray()
-        Grid.Columns("Store").HeaderText = "Area"
+        If Grid.Columns.Contains("Store") Then Grid.Columns("Store").HeaderText = "Area"
     End Sub
 
     Public Function SearchParam(ByVal name As String) As ClsHwCom.Parameter
