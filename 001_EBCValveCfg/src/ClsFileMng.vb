@@ -23,9 +23,16 @@ Public Class ClsFileMng
         IO.File.AppendAllText(ErrorsLog, text + vbNewLine)
     End Sub
 
-    'a value as the files write it
-    Private Shared Function ParseValue(ByVal text As String, ByRef value As Double) As Boolean
-        Return Double.TryParse(text, NumberStyles.Float, CultureInfo.InvariantCulture, value)
+    'a parameter as the files write it: name;area;value, or Nothing when the fields are not one
+    Private Shared Function ParseParameter(ByVal f As String()) As ClsHwCom.Parameter
+        Dim value As Double
+        If f.Length <> 3 OrElse Array.IndexOf(Areas, f(1)) < 0 OrElse
+           Not Double.TryParse(f(2), NumberStyles.Float, CultureInfo.InvariantCulture, value) Then Return Nothing
+        Return New ClsHwCom.Parameter With {.Name = f(0), .Store = Array.IndexOf(Areas, f(1)), .Value = value}
+    End Function
+
+    Friend Shared Function FormatParameter(ByVal p As ClsHwCom.Parameter) As String
+        Return String.Join(";", p.Name, Areas(p.Store), p.Value.ToString(CultureInfo.InvariantCulture))
     End Function
 
     Public Sub ShowErrMessage()
@@ -46,9 +53,9 @@ Public Class ClsFileMng
         End If
         For Each line As String In IO.File.ReadAllLines(file)
             Dim f As String() = line.Split(";"c)
-            Dim value As Double
-            If f.Length = 4 AndAlso f(0) = "PAR" AndAlso Array.IndexOf(Areas, f(2)) >= 0 AndAlso ParseValue(f(3), value) Then
-                CfgPar.Add(New ClsHwCom.Parameter With {.Name = f(1), .Store = Array.IndexOf(Areas, f(2)), .Value = value})
+            Dim par As ClsHwCom.Parameter = If(f(0) = "PAR", ParseParameter(f.Skip(1).ToArray()), Nothing)
+            If par IsNot Nothing Then
+                CfgPar.Add(par)
             ElseIf f.Length = 2 AndAlso f(0) = "MON" Then
                 CfgMon.Add(f(1))
             ElseIf line.Trim() <> "" Then
@@ -71,11 +78,9 @@ Public Class ClsFileMng
         If lines.Length = 0 OrElse lines(0) <> "AMT;" + version.ToString() Then Return eFileResult.FILENOTCOMPATIBLE
         Dim rows As New List(Of ClsHwCom.Parameter)
         For Each line As String In lines.Skip(1)
-            Dim f As String() = line.Split(";"c)
-            Dim value As Double
-            If f.Length <> 3 OrElse Array.IndexOf(Areas, f(1)) < 0 OrElse Not ParseValue(f(2), value) Then Return eFileResult.FILENOTCOMPATIBLE
-            If Not demo AndAlso Not CfgPar.Exists(Function(p) p.Name = f(0)) Then Return eFileResult.FILENOTCOMPATIBLE
-            rows.Add(New ClsHwCom.Parameter With {.Name = f(0), .Store = Array.IndexOf(Areas, f(1)), .Value = value})
+            Dim row As ClsHwCom.Parameter = ParseParameter(line.Split(";"c))
+            If row Is Nothing OrElse Not demo AndAlso Not CfgPar.Exists(Function(p) p.Name = row.Name) Then Return eFileResult.FILENOTCOMPATIBLE
+            rows.Add(row)
         Next
         Dim list As New List(Of ClsHwCom.Parameter)(StoreSet.Param.ParmList)
         For Each row As ClsHwCom.Parameter In rows
@@ -94,8 +99,7 @@ Public Class ClsFileMng
 
     Public Function StoreByFileName(ByVal file As String, ByVal StoreSet As ClsStoreSet) As Boolean
         Try
-            IO.File.WriteAllLines(file, {"AMT;1"}.Concat(StoreSet.Param.ParmList.Select(
-                Function(p) String.Join(";", p.Name, Areas(p.Store), p.Value.ToString(CultureInfo.InvariantCulture)))))
+            IO.File.WriteAllLines(file, {"AMT;1"}.Concat(StoreSet.Param.ParmList.Select(AddressOf FormatParameter)))
             Return True
         Catch ex As Exception
             Return False

@@ -104,7 +104,7 @@ Public Class clsTCPservice
                 p = New SendEventArgsClsSrvPrm With {.NameParm = f(1)}
                 RaiseEvent SearchParam(Me, p)
                 If p.cPar Is Nothing Then Return "NOTOK"
-                Return String.Join(";", p.cPar.Name, ClsFileMng.Areas(p.cPar.Store), p.cPar.Value.ToString(inv))
+                Return ClsFileMng.FormatParameter(p.cPar)
             Case "GET"
                 p = New SendEventArgsClsSrvPrm With {.NameParm = f(1)}
                 RaiseEvent ValueParam(Me, p)
