@@ -42,5 +42,4 @@ while (DateTime.Now < end)
 generator.Pause();
 Thread.Sleep(100);
 Print();
-Environment.Exit(0);
 return 0;

@@ -126,9 +126,8 @@ namespace IOLink_SignalGenerator
         /// </summary>
         public void Initialize()
         {
-            // The thread is a foreground thread with an endless loop, so it keeps the process
-            // alive after the UI closes unless the process is ended.
-            Thread myThread = new Thread(WorkerRoutine);
+            // A background thread, so its endless loop ends with the application.
+            Thread myThread = new Thread(WorkerRoutine) { IsBackground = true };
             myThread.Start();
             // Resume is set after the thread starts, so the first loop passes may run paused and
             // send a zero, disabled output.

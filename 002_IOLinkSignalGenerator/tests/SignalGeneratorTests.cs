@@ -1,4 +1,6 @@
 using System;
+using System.Diagnostics;
+using System.IO;
 using System.Linq;
 using System.Threading;
 using IOLink_SignalGenerator;
@@ -95,5 +97,16 @@ public class SignalGeneratorTests
             generator.Pause();
             clsTMGIOLUSBIF20.DevicePlugged = true;
         }
+    }
+
+    [Fact]
+    public void ExampleEndsWhenItsTimeIsUp()
+    {
+        string example = Path.Combine(AppContext.BaseDirectory, "IOLinkSignalGeneratorExample.dll");
+        using var run = Process.Start(new ProcessStartInfo("dotnet", $"\"{example}\" Constant 0 10 1 0.5") { RedirectStandardOutput = true });
+        bool ended = run.WaitForExit(10000);
+        if (!ended) run.Kill();
+        Assert.True(ended);
+        Assert.Equal(0, run.ExitCode);
     }
 }
