@@ -182,7 +182,7 @@ Partial Public Class FrmMain
             'pdf generation - parameter values only
             If e.Create_PDF = True Then
                 Dim pdfprt As PdfPrint = New PdfPrint(Me)
-                Call pdfprt.PrintPdf(Me.RecParAR, True, e.NameFile.Replace(".amt", ".pdf"))
+                Call pdfprt.PrintPdf(Me.RecParAR, True, IO.Path.ChangeExtension(e.NameFile, ".pdf"))
             End If
             e.Res = SendEventArgsClsSrv.enResult.OK
 
@@ -222,13 +222,17 @@ Partial Public Class FrmMain
             cnt = cnt + 1
         End While
         If res = False Then
-            MsgBox(String.Format("Unable to send all parameters, {0}/{1} sent", cnt, RecParAR.Param.ParmList.Length))
+            MsgBox(String.Format("Unable to send all parameters, {0}/{1} sent", cnt - 1, RecParAR.Param.ParmList.Length))
             e.Res = SendEventArgsClsSrv.enResult.NOTOK
             Return
         End If
         System.Threading.Thread.Sleep(100)
         res = res And Me.CrlComm.vCom.Cmd_UpdateParAll()
-        If res = False Then MsgBox("Cmd_UpdateParAll failed")
+        If res = False Then
+            MsgBox("Cmd_UpdateParAll failed")
+            e.Res = SendEventArgsClsSrv.enResult.NOTOK
+            Return
+        End If
         'store and exit
         Select Case e.StoreType
             Case ClsHwCom.en_Store.enSTORE_PAR, ClsHwCom.en_Store.enSTORE_USER, ClsHwCom.en_Store.enSTORE_CALIB
@@ -316,7 +320,7 @@ Partial Public Class FrmMain
         With My.Application
             Select Case .Run_mode
                 Case My.MyApplication.En_AppRunMode.REMOTE_USED
-                    Dim nfi As New NotifyIcon
+                    Dim nfi As New NotifyIcon(Me.components)
                     Me.Icon = My.Resources.Remote
                     nfi.Icon = My.Resources.Remote
                     nfi.Visible = True
@@ -464,6 +468,8 @@ Partial Public Class FrmMain
         Catch ex As Exception
 
         End Try
+        'the tray icon goes with the components
+        Me.components.Dispose()
         'closes only if mandatory
         System.Diagnostics.Process.GetCurrentProcess.Kill()
     End Sub
@@ -477,7 +483,7 @@ Partial Public Class FrmMain
             cnt = cnt + 1
         End While
         If res = False Then
-            MsgBox(String.Format("Unable to send all parameters, {0}/{1} sent", cnt, RecParAR.Param.ParmList.Length))
+            MsgBox(String.Format("Unable to send all parameters, {0}/{1} sent", cnt - 1, RecParAR.Param.ParmList.Length))
             Return
         End If
         If Me.CrlComm.vCom.Cmd_UpdateParAll() = False Then MsgBox("Cmd_UpdateParAll failed")

@@ -87,11 +87,21 @@ Public Class FrmMainTests
     End Sub
 
     <Fact>
-    Public Sub EEWriteWithClosedLinkIsNotOk()
+    Public Sub EEWriteFailuresAreNotOk()
         F.Ask("COMM;0;0;0;;0")
         Dim shown As String() = F.AskPastMessage("EEWRITE;PAR")
         Assert.NotNull(shown(0))
         Assert.Equal("NOTOK", shown(1))
+
+        F.Ask("COMM;1;0;0;COM3;0")
+        F.Form.CrlComm.vCom.RefusesUpdateAll = True
+        Try
+            shown = F.AskPastMessage("EEWRITE;PAR")
+            Assert.NotNull(shown(0))
+            Assert.Equal("NOTOK", shown(1))
+        Finally
+            F.Form.CrlComm.vCom.RefusesUpdateAll = False
+        End Try
     End Sub
 
     <Fact>

@@ -47,7 +47,10 @@ namespace EBCLib.Communication.EBCProtocol
             return IsOpen;
         }
 
-        public bool Cmd_UpdateParAll() { return IsOpen; }
+        // a board that refuses the update-all command, as a real one may
+        public bool RefusesUpdateAll { get; set; }
+
+        public bool Cmd_UpdateParAll() { return IsOpen && !RefusesUpdateAll; }
 
         public bool Cmd_EEStore(en_Store area)
         {
