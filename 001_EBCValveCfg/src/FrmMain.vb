@@ -25,7 +25,7 @@ Partial Public Class FrmMain
     Dim simplified As Boolean
 
     'server implementaion for remote clients
-    Private WithEvents xx As ClsHwCom
+    Private WithEvents vCom As ClsHwCom
 
     Friend WithEvents ToolStrip1 As System.Windows.Forms.ToolStrip
     Friend WithEvents CrlMonitor As EBC_ValveCfg.CrlMonitor
@@ -376,7 +376,7 @@ Partial Public Class FrmMain
         FileMan.LoadConfig()
 
         'NEW FRIENDLY CONFIGURATION
-        Me.xx = Me.CrlComm.vCom
+        Me.vCom = Me.CrlComm.vCom
 
         Me.Ctr_ForceValue1.SetCommunicator(Me.CrlComm.vCom)
         ''ACTIVATIONCODE
