@@ -214,7 +214,7 @@ namespace IOLink_SignalGenerator
                         iError = Master.Port[ActivePort].IOL_WriteOutputs();
                         // Any write error is treated as a lost master and triggers a reconnect
                         // through DeviceUpdate.
-                        if (iError != 0)
+                        if (iError != eError.OK)
                         {
                             Logger.Error(string.Format("Error while setting pdout: {0}", iError));
                             IsMasterConnected = false;
